@@ -518,7 +518,7 @@ Partial Public Class EmfBox
     <Runtime.InteropServices.DllImport("gdi32", CharSet:=CharSet.Ansi, SetLastError:=True, _
             ExactSpelling:=True)> _
     Private Shared Function GetPath(ByVal hdc As Integer, ByRef lpData As Integer, _
-            ByRef lpTypes As Integer, ByVal nSize As Integer) As Integer
+            ByRef lpTypes As Byte, ByVal nSize As Integer) As Integer
     End Function
 
     '-文字関数-
@@ -2205,7 +2205,7 @@ NoEpsFile:
             ByVal X2 As Single, ByVal Y2 As Single, _
             ByVal X3 As Single, ByVal Y3 As Single)
         If hdcEmf = 0 Then Exit Sub
-        RoundRect(hdcEmf, CX(X1), CY(Y1), CX(X2), CY(Y2), CX(X3), CY(Y3))
+        RoundRect(hdcEmf, CX(X1), CY(Y1), CX(X2), CY(Y2), kx * X3, ky * Y3)
         If fidEPS Then
             If bPathOpen Then
                 Rectangle(hdcPath, CX(X1), CY(Y1), CX(X2), CY(Y2))
@@ -3402,11 +3402,11 @@ NoEpsFile:
         ' nothing.
         n = GetPath(hdcPath, nDummyPt, nDummyType, 0)
         If n = 0 Then Exit Sub
-        ReDim pt(1, n - 1)
+        ReDim pt(n - 1, 1)
         ReDim bt(n - 1)
         GetPath(hdcPath, pt(0, 0), bt(0), n)
         For i = 0 To n - 1
-            pt(1, i) = ky * zyy - pt(1, i)
+            pt(i, 1) = ky * zyy - pt(i, 1)
         Next
 
         If bEpsPathOpen = False Then
@@ -3418,25 +3418,25 @@ NoEpsFile:
         Do While i < n
             Select Case bt(i)
                 Case 2      'PT_LINETO
-                    PrintLine(fidEPS, pt(0, i) & " " & pt(1, i) & " lineto")
+                    PrintLine(fidEPS, pt(i, 0) & " " & pt(i, 1) & " lineto")
                 Case 3      'PT_LINETO Or PT_CLOSEFIGURE
-                    PrintLine(fidEPS, pt(0, i) & " " & pt(1, i) & " lineto")
+                    PrintLine(fidEPS, pt(i, 0) & " " & pt(i, 1) & " lineto")
                     PrintLine(fidEPS, "closepath")
                 Case 4      'PT_BEZIERTO
-                    PrintLine(fidEPS, pt(0, i) & " " & pt(1, i) & " " & _
-                            pt(0, i + 1) & " " & pt(1, i + 1) & " " & _
-                            pt(0, i + 2) & " " & pt(1, i + 2) & " curveto")
+                    PrintLine(fidEPS, pt(i, 0) & " " & pt(i, 1) & " " & _
+                            pt(i + 1, 0) & " " & pt(i + 1, 1) & " " & _
+                            pt(i + 2, 0) & " " & pt(i + 2, 1) & " curveto")
                     ' A Bézier entry uses three points; together with the step at the end of the
                     ' loop, i moves past all three.
                     i += 2
                 Case 5      'PT_BEZIERTO Or PT_CLOSEFIGURE
-                    PrintLine(fidEPS, pt(0, i) & " " & pt(1, i) & " " & _
-                            pt(0, i + 1) & " " & pt(1, i + 1) & " " & _
-                            pt(0, i + 2) & " " & pt(1, i + 2) & " curveto")
+                    PrintLine(fidEPS, pt(i, 0) & " " & pt(i, 1) & " " & _
+                            pt(i + 1, 0) & " " & pt(i + 1, 1) & " " & _
+                            pt(i + 2, 0) & " " & pt(i + 2, 1) & " curveto")
                     PrintLine(fidEPS, "closepath")
                     i += 2
                 Case 6      'PT_MOVETO
-                    PrintLine(fidEPS, pt(0, i) & " " & pt(1, i) & " moveto")
+                    PrintLine(fidEPS, pt(i, 0) & " " & pt(i, 1) & " moveto")
             End Select
             i += 1
         Loop
