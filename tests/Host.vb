@@ -52,7 +52,19 @@ Friend Class Host
         Return EmfRecord.Read(p)
     End Function
 
+    ''' <summary>The control's client area as it shows on the screen.</summary>
+    Public Function Shown() As Bitmap
+        Box.Refresh()
+        Application.DoEvents()
+        Dim shot As New Bitmap(Box.ClientSize.Width, Box.ClientSize.Height)
+        Using g As Graphics = Graphics.FromImage(shot)
+            g.CopyFromScreen(Box.PointToScreen(Point.Empty), Point.Empty, shot.Size)
+        End Using
+        Return shot
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        If Box.hdc() <> 0 Then Box.EndDraw()
         Closer.Stop()
         Form.Close()
         Form.Dispose()

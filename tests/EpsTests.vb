@@ -1,0 +1,118 @@
+' Job 11, and the EPS side of jobs 6 and 7: with EPSFileName set, the drawing is also written
+' as PostScript.
+Public Class EpsTests
+    Private Shared Function Eps(ByVal h As Host, ByVal draw As Action(Of EmfBoxControl.EmfBox)) As String()
+        Dim p As String = h.TempFile(".eps")
+        h.Box.EPSFileName = p
+        h.Box.StartDraw(0, 0, 10, 10)
+        draw(h.Box)
+        h.Box.EndDraw()
+        Return File.ReadAllLines(p)
+    End Function
+
+    <Fact>
+    Public Sub DrawingIsWrittenAsEps()
+        Using h As New Host()
+            Dim lines = Eps(h, Sub(b)
+                                   b.ForeColor = Color.Red
+                                   b.DrawWidth = 2
+                                   b.DrawStyle = EmfBoxControl.EmfBox.DrawStyleConstants.Dot
+                                   b.FillStyle = EmfBoxControl.EmfBox.FillStyleConstants.Solid
+                                   b.FillColor = Color.Blue
+                                   b.DrawRectangle(1, 1, 2, 2)
+                                   b.DrawEllipse(2, 2, 4, 4)
+                                   b.DrawText(1, 1, "a(b)\c")
+                                   b.DrawLine(0, 0, 10, 10)
+                               End Sub)
+            Assert.Equal("%!PS-Adobe-3.0 EPSF-3.0", lines(0))
+            Assert.Equal("%%BoundingBox: 0 0 200 100", lines(1))
+            For Each l As String In {"1.5 setlinewidth", "1 0 0 setrgbcolor", "[3 3] 0 setdash", "0 0 1 setrgbcolor",
+                                     "20 90 moveto", "40 90 lineto", "eofill", "200 0 lineto", "(a\(b\)\\c) show"}
+                Assert.Contains(l, lines)
+            Next
+            Assert.Equal(8, lines.Count(Function(l) l.EndsWith(" curveto")))
+            Assert.Equal("stroke", lines.Last())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FontNamesFollowTheStyleAndTheEventChoosesThem()
+        Using h As New Host()
+            h.Box.FontName = "DejaVu Sans"
+            h.Box.FontBold = True
+            Dim lines = Eps(h, Sub(b) b.DrawText(1, 1, "x"))
+            Assert.Contains(lines, Function(l) l.StartsWith("/Times-Bold "))
+            AddHandler h.Box.EPSFontChanged, Sub(name As String, ByRef list As String)
+                                                  list = If(name = "DejaVu Sans", "Sans|SansB|SansI|SansBI", "")
+                                              End Sub
+            h.Box.FontItalic = True
+            lines = Eps(h, Sub(b) b.DrawText(1, 1, "x"))
+            Assert.Contains(lines, Function(l) l.StartsWith("/SansBI "))
+            h.Box.FontName = "DejaVu Serif"
+            h.Box.FontBold = False
+            lines = Eps(h, Sub(b) b.DrawText(1, 1, "x"))
+            Assert.Contains(lines, Function(l) l.StartsWith("/DejaVu Serif-Italic "))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AlignedAndRotatedText()
+        Using h As New Host()
+            Dim lines = Eps(h, Sub(b)
+                                   b.TextAlign = EmfBoxControl.EmfBox.TextAlignConstants.RightBottom
+                                   b.FontRotation = 30
+                                   b.DrawText(5, 5, "r")
+                                   b.TextAlign = EmfBoxControl.EmfBox.TextAlignConstants.CenterBaseline
+                                   b.DrawText(5, 5, "c" & vbTab)
+                               End Sub)
+            Assert.Contains("30 rotate", lines)
+            Assert.Contains("(r) emfboxshowright", lines)
+            Assert.Contains("(c\t) emfboxshowcenter", lines)
+            Assert.Equal(2, lines.Where(Function(l) l.EndsWith(" rmoveto")).Count() + lines.Where(Function(l) l = "(c\t) emfboxshowcenter").Count())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PathsAreWrittenFromTheGdiPath()
+        Using h As New Host()
+            Dim lines = Eps(h, Sub(b)
+                                   b.FillStyle = EmfBoxControl.EmfBox.FillStyleConstants.Solid
+                                   b.BeginPath()
+                                   b.DrawMoveTo(1, 1)
+                                   b.DrawLineTo(5, 1)
+                                   b.DrawLineTo(5, 5)
+                                   b.CloseFigure()
+                                   b.EndPath()
+                                   b.FillPath()
+                                   b.BeginPath()
+                                   b.DrawEllipse(1, 1, 3, 3)
+                                   b.EndPath()
+                                   b.SelectClipPath(EmfBoxControl.EmfBox.RegionConstants.RegionCopy)
+                                   b.SelectClipPath(EmfBoxControl.EmfBox.RegionConstants.RegionReset)
+                               End Sub)
+            Dim start As Integer = Array.IndexOf(lines, "20 90 moveto")
+            Assert.True(start > 0, String.Join(vbLf, lines))
+            Assert.Equal({"100 90 lineto", "100 50 lineto", "closepath", "gsave"}, lines.Skip(start + 1).Take(4).ToArray())
+            Assert.Contains("eofill", lines)
+            Dim clip As Integer = Array.IndexOf(lines, "initclip")
+            Assert.True(lines.Take(clip).Count(Function(l) l.EndsWith("curveto")) >= 4)
+            Assert.Equal("eoclip", lines(clip + 1))
+            Assert.Equal("initclip", lines.Last())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFileThatCannotBeCreatedShowsItsMessage()
+        Using h As New Host()
+            h.Box.EPSFileName = "/nonexistent/dir/x.eps"
+            h.Box.StartDraw(0, 0, 10, 10)
+            h.Box.DrawLine(1, 1, 2, 2)
+            h.Box.EndDraw()
+            Assert.Single(h.Messages)
+            Assert.Contains("/nonexistent/dir/x.eps", h.Messages(0))
+            Assert.False(File.Exists("/nonexistent/dir/x.eps"))
+            h.Box.EPSFileName = Nothing
+            Assert.Equal("", h.Box.EPSFileName)
+        End Using
+    End Sub
+End Class
