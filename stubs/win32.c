@@ -1273,7 +1273,10 @@ static Display *x_display(void) { if (!dpy) dpy = XOpenDisplay(NULL); return dpy
 int GetWindowDC(int hwnd) {
     void *g = NULL;
     pthread_mutex_lock(&lock);
-    if (x_display()) GdipCreateFromXDrawable_linux((Drawable)(UI)hwnd, dpy, &g);
+    Window root, parent = 0, *kids = NULL; UI n;
+    if (x_display() && XQueryTree(dpy, (Window)(UI)hwnd, &root, &parent, &kids, &n) && parent)
+        GdipCreateFromXDrawable_linux(parent, dpy, &g);
+    if (kids) XFree(kids);
     pthread_mutex_unlock(&lock);
     return P2H(g);
 }
@@ -1284,10 +1287,12 @@ int ReleaseDC(int hwnd, int hdc) {
     pthread_mutex_unlock(&lock);
     return hdc != 0;
 }
+/* A window handle of Mono's X11 driver is the client window; its parent holds the border. */
 int GetClientRect(int hwnd, int *rc) {
-    Window root; int x, y; UI w = 0, h = 0, bw, depth, ok = 0;
+    Window root, win = (Window)(UI)hwnd; int x, y; UI w = 0, h = 0, bw, depth, ok = 0;
     pthread_mutex_lock(&lock);
-    if (x_display() && XGetGeometry(dpy, (Window)(UI)hwnd, &root, &x, &y, &w, &h, &bw, &depth)) ok = 1;
+    x_display();
+    if (dpy && XGetGeometry(dpy, win, &root, &x, &y, &w, &h, &bw, &depth)) ok = 1;
     rc[0] = rc[1] = 0; rc[2] = w; rc[3] = h;
     pthread_mutex_unlock(&lock);
     return ok;
