@@ -765,6 +765,7 @@ NoEpsFile:
         hdcEmf = CreateEnhMetaFileA(0, 0, rcEmf(0), "EmfBox Control (C) 2001-2009 Example Author")
         ' hdcPath, a DC of the hidden picPath box, collects GDI paths whose points are later read
         ' back for the EPS; it is released in EndDraw.
+        If hdcPath <> 0 Then pGraphics.ReleaseHdc() : pGraphics.Dispose()
         pGraphics = picPath.CreateGraphics
         hdcPath = pGraphics.GetHdc
         'EPSファイル出力情報（始動など）
@@ -939,6 +940,7 @@ NoEpsFile:
         rcEmf(3) *= GetDeviceCaps(hdc, 6) * 100 / GetDeviceCaps(hdc, 10)
         p.ReleaseHdc()
         hdcEmf = CreateEnhMetaFileA(0, 0, rcEmf(0), "EmfBox Control (C) 2001-2009 Example Author")
+        If hdcPath <> 0 Then pGraphics.ReleaseHdc() : pGraphics.Dispose()
         pGraphics = picPath.CreateGraphics
         hdcPath = pGraphics.GetHdc
 
@@ -983,6 +985,7 @@ NoEpsFile:
         End With
 
         hdcEmf = CreateEnhMetaFileA(0, 0, rcEmf(0), "EmfBox Control (C) 2001-2009 Example Author")
+        If hdcPath <> 0 Then pGraphics.ReleaseHdc() : pGraphics.Dispose()
         pGraphics = picPath.CreateGraphics
         hdcPath = pGraphics.GetHdc
 

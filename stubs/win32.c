@@ -86,6 +86,7 @@ St GdipGetImageHeight(void *, UI *);
 St GdipBitmapLockBits(void *, const int *, UI, int, void *);
 St GdipBitmapUnlockBits(void *, void *);
 St GdipCloneImage(void *, void **);
+St GdipSetPixelOffsetMode(void *, int);
 St GdipDisposeImage(void *);
 St GdipDrawImageRectRect(void *, void *, float, float, float, float, float, float, float, float,
                          int, void *, void *, void *);
@@ -94,7 +95,8 @@ St GdipGetMetafileHeaderFromMetafile(void *, void *);
 St GdipCreateFromXDrawable_linux(Drawable, Display *, void **);
 
 #define ARGB32 0x26200A
-typedef struct { UI w, h; int stride, fmt; void *scan0; uintptr_t res; } BmpData;
+/* BitmapData; libgdiplus fills fields of its own after the public ones */
+typedef struct { UI w, h; int stride, fmt; void *scan0; uintptr_t res; BYTE priv[256]; } BmpData;
 
 /* ---- handles ---- */
 #define H2P(h) ((void *)(uintptr_t)(UI)(h))
@@ -542,6 +544,7 @@ static void dev_text(DC *d, float x, float y, const uint16_t *w, int n) {
 }
 
 /* ---- metafile bytes ---- */
+static int rec_ok(const BYTE *b, int n, int off) { return off + 8 <= n && R32(b, off + 4) >= 8 && off + R32(b, off + 4) <= n; }
 static int data_off = -1;   /* where libgdiplus keeps a loaded metafile's records */
 
 static void *gp_from_bytes(const BYTE *b, int n) {
@@ -551,11 +554,19 @@ static void *gp_from_bytes(const BYTE *b, int n) {
     close(fd); unlink(name);
     return gp;
 }
+/* libgdiplus keeps nBytes - nSize bytes of a loaded metafile, from the end of the header fields it
+ * read on (the tail of the file is cut off). Where it keeps them in its GpMetafile, and from which
+ * offset, is found once from a metafile made here. */
+static int data_skip;
 static void calibrate(const BYTE *b, int n, void *gp) {
-    int hs = R32(b, 4), want = n - hs;
+    BYTE hdr[256];
+    if (GdipGetMetafileHeaderFromMetafile(gp, hdr)) return;
+    int want = n - R32(hdr, 44);
     for (int off = 0; off < 1024 && data_off < 0; off += 8) {
         BYTE *q = (BYTE *)gp + off;
-        if (*(int *)(q + 8) == want && *(BYTE **)q && !memcmp(*(BYTE **)q, b + hs, want)) data_off = off;
+        if (*(int *)(q + 8) != want || !*(BYTE **)q) continue;
+        for (int skip = 88; skip <= 108 && data_off < 0; skip += 4)
+            if (!memcmp(*(BYTE **)q, b + skip, want)) { data_off = off; data_skip = skip; }
     }
 }
 static Emf *emf_of(void *gp) { for (int i = 0; i < nemf; i++) if (emfs[i].gp == gp) return &emfs[i]; return NULL; }
@@ -573,9 +584,16 @@ static BYTE *emf_bytes(int h, int *n) {
     if (e) { BYTE *b = malloc(e->n); memcpy(b, e->b, e->n); *n = e->n; return b; }
     if (data_off < 0 || GdipGetMetafileHeaderFromMetafile(gp, hdr) || R32(hdr, 0) < 3 || R32(hdr, 0) > 5) return NULL;
     BYTE *data = *(BYTE **)((BYTE *)gp + data_off); int len = *(int *)((BYTE *)gp + data_off + 8);
-    BYTE *b = malloc(88 + len);
-    memcpy(b, hdr + 40, 88); W32(b, 4, 88); W32(b, 48, 88 + len); W32(b, 60, 0); W32(b, 64, 0);
-    memcpy(b + 88, data, len); *n = 88 + len;
+    int nd = R32(hdr, 100), od = R32(hdr, 104), hs = 88, off;
+    BYTE *b = calloc(1, data_skip + len + 20);
+    memcpy(b, hdr + 40, 88); memcpy(b + data_skip, data, len);
+    if (data_skip >= 108) { W32(b, 100, R32(b, 80) * 1000); W32(b, 104, R32(b, 84) * 1000); }
+    if (nd > 0 && od >= 88 && od + 2 * nd <= data_skip + len) hs = od + 2 * nd;   /* the description follows */
+    W32(b, 4, (hs + 3) & ~3);
+    for (off = 0; rec_ok(b, data_skip + len, off) && R32(b, off) != EMR_EOF; off += R32(b, off + 4)) {}
+    BYTE *eof = b + off; memset(eof, 0, 20);   /* the EOF record, whose tail libgdiplus left out */
+    W32(eof, 0, EMR_EOF); W32(eof, 4, 20); W32(eof, 12, 16); W32(eof, 16, 20);
+    *n = off + 20; W32(b, 48, *n);
     return b;
 }
 
@@ -695,17 +713,24 @@ static void dib_draw(DC *d, const BYTE *r, int x, int y, int w, int h, int sx, i
     if (bh < 0) bh = -bh;
     if ((bpp != 32 && bpp != 24) || bw <= 0 || bh <= 0) return;
     if (up) sy = bh - sy - sh;
-    int stride = ((bw * bpp / 8) + 3) & ~3;
-    UI *pix = malloc((size_t)bw * bh * 4); void *img;
-    for (int yy = 0; yy < bh; yy++) {
-        const BYTE *row = bits + (size_t)(up ? bh - 1 - yy : yy) * stride;
-        for (int xx = 0; xx < bw; xx++) {
-            const BYTE *px = row + xx * bpp / 8;
-            pix[(size_t)yy * bw + xx] = 0xFF000000u | (px[2] << 16) | (px[1] << 8) | px[0];
+    int stride = ((bw * bpp / 8) + 3) & ~3, aw = abs(w), ah = abs(h);
+    /* HALFTONE averages; the other modes pick pixels, so the picture is stretched here. */
+    int nn = d->s.sbm != 4 && aw > 0 && ah > 0 && aw <= 4096 && ah <= 4096 && sw > 0 && sh > 0;
+    int pw = nn ? aw : bw, ph = nn ? ah : bh;
+    UI *pix = malloc((size_t)pw * ph * 4); void *img;
+    for (int yy = 0; yy < ph; yy++) {
+        int srcy = nn ? sy + yy * sh / ah : yy; if (srcy < 0) srcy = 0; if (srcy >= bh) srcy = bh - 1;
+        const BYTE *row = bits + (size_t)(up ? bh - 1 - srcy : srcy) * stride;
+        for (int xx = 0; xx < pw; xx++) {
+            int srcx = nn ? sx + xx * sw / aw : xx; if (srcx < 0) srcx = 0; if (srcx >= bw) srcx = bw - 1;
+            const BYTE *px = row + srcx * bpp / 8;
+            pix[(size_t)yy * pw + xx] = 0xFF000000u | (px[2] << 16) | (px[1] << 8) | px[0];
         }
     }
-    GdipCreateBitmapFromScan0(bw, bh, bw * 4, ARGB32, (BYTE *)pix, &img);
-    GdipDrawImageRectRect(d->g, img, x, y, w, h, sx, sy, sw, sh, 2, NULL, NULL, NULL);
+    GdipCreateBitmapFromScan0(pw, ph, pw * 4, ARGB32, (BYTE *)pix, &img);
+    GdipSetPixelOffsetMode(d->g, 4);
+    if (nn) GdipDrawImageRectRect(d->g, img, x, y, w, h, 0, 0, pw, ph, 2, NULL, NULL, NULL);
+    else GdipDrawImageRectRect(d->g, img, x, y, w, h, sx, sy, sw, sh, 2, NULL, NULL, NULL);
     GdipDisposeImage(img); free(pix);
 }
 
@@ -832,7 +857,6 @@ static void dev_end(DC *d) {
     for (int i = 0; i < d->ntab; i++) free_obj(d->tab[i]);
     free(d->tab); path_free(&d->path);
 }
-static int rec_ok(const BYTE *b, int n, int off) { return off + 8 <= n && R32(b, off + 4) >= 8 && off + R32(b, off + 4) <= n; }
 
 int PlayEnhMetaFile(int hdc, int hemf, int *rect) {
     int n, ok = 0;

@@ -1,0 +1,124 @@
+' Jobs 8 and 15 to 17: pictures in the drawing, loading a metafile, appending and resuming.
+Public Class MetafileTests
+    Const EMR_RECTANGLE As Integer = 43, EMR_ELLIPSE As Integer = 42, EMR_SAVEDC As Integer = 33
+
+    Private Shared Function Saved(ByVal h As Host, ByVal fill As Color, ByVal left As Boolean) As String
+        h.Box.StartDraw(0, 0, 10, 10)
+        h.Box.FillStyle = EmfBoxControl.EmfBox.FillStyleConstants.Solid
+        h.Box.FillColor = fill
+        h.Box.ForeColor = fill
+        If left Then h.Box.DrawRectangle(0, 0, 5, 10) Else h.Box.DrawEllipse(6, 1, 9, 9)
+        h.Box.EndDraw()
+        Dim p As String = h.TempFile(".emf")
+        h.Box.SaveEmf(p)
+        Return p
+    End Function
+
+    <Fact>
+    Public Sub DrawPictureOfABitmapPutsItsPixelsInTheDrawing()
+        Using h As New Host(), pic As New Bitmap(4, 2)
+            pic.SetPixel(0, 0, Color.Red) : pic.SetPixel(3, 1, Color.Lime)
+            h.Box.StartDraw(0, 0, 10, 10)
+            h.Box.DrawPicture(pic, 0, 0, 4, 4, EmfBoxControl.EmfBox.RasterOpConstants.SrcCopy, EmfBoxControl.EmfBox.StretchBltConstants.ColorOnColor)
+            h.Box.DrawPicture(pic, New RectangleF(5, 5, 4, 4), EmfBoxControl.EmfBox.RasterOpConstants.SrcInvert, EmfBoxControl.EmfBox.StretchBltConstants.Halftone)
+            h.Box.EndDraw()
+            Dim r = h.Records()
+            Dim blts = r.Where(Function(x) x.Type = 81).ToList()
+            Assert.Equal(2, blts.Count)
+            Assert.Equal({0, 0, 4, 2, &HCC0020, 80, 40}, {blts(0).Int(4), blts(0).Int(5), blts(0).Int(8), blts(0).Int(9), blts(0).Int(15), blts(0).Int(16), blts(0).Int(17)})
+            Assert.Equal(&H660046, blts(1).Int(15))
+            Assert.Equal({3, 4}, r.Where(Function(x) x.Type = 21).Select(Function(x) x.Int(0)).ToArray())
+            Using shown As Bitmap = h.Shown()
+                Assert.Equal(Color.Red.ToArgb(), shown.GetPixel(5, 5).ToArgb())
+                Assert.Equal(Color.Lime.ToArgb(), shown.GetPixel(75, 35).ToArgb())
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DrawPictureOfAMetafileJoinsItsRecords()
+        Using h As New Host()
+            Dim p As String = Saved(h, Color.Blue, True)
+            Using m As New Imaging.Metafile(p)
+                h.Box.StartDraw(0, 0, 10, 10)
+                h.Box.DrawPicture(m, 5, 0, 10, 10)
+                h.Box.DrawPicture(m, New RectangleF(0, 0, 5, 10))
+                h.Box.EndDraw()
+            End Using
+            Dim types = EmfRecord.Types(h.Records())
+            Assert.Equal(2, types.Where(Function(t) t = EMR_SAVEDC).Count())
+            Assert.Equal(2, types.Where(Function(t) t = EMR_RECTANGLE).Count())
+            Using shown As Bitmap = h.Shown()
+                Assert.Equal(Color.Blue.ToArgb(), shown.GetPixel(20, 50).ToArgb())
+                Assert.Equal(Color.Blue.ToArgb(), shown.GetPixel(110, 50).ToArgb())
+                Assert.Equal(Color.White.ToArgb(), shown.GetPixel(160, 50).ToArgb())
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LoadEmfShowsTheFileAndIsRefusedWhileRecording()
+        Using h As New Host()
+            Dim p As String = Saved(h, Color.Blue, True)
+            h.Box.ClearDraw()
+            h.Box.LoadEmf(p)
+            Using shown As Bitmap = h.Shown()
+                Assert.Equal(Color.Blue.ToArgb(), shown.GetPixel(50, 50).ToArgb())
+            End Using
+            Assert.Equal(1, EmfRecord.Types(h.Records()).Where(Function(t) t = EMR_RECTANGLE).Count())
+            Dim other As String = Saved(h, Color.Red, False)
+            h.Box.StartDraw(0, 0, 10, 10)
+            h.Box.LoadEmf(p)
+            h.Box.DrawLine(0, 0, 1, 1)
+            h.Box.EndDraw()
+            Dim types = EmfRecord.Types(h.Records())
+            Assert.DoesNotContain(EMR_RECTANGLE, types)
+            Assert.Contains(54, types)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AppendDrawReplaysTheDrawingAtTheNewScaleAndGoesOn()
+        Using h As New Host()
+            Dim p As String = Saved(h, Color.Blue, True)
+            h.Box.ClearDraw()
+            h.Box.LoadEmf(p)
+            h.Box.AppendDraw(0, 0, 20, 20)
+            Assert.Equal(20.0!, h.Box.ScaleWidth)
+            h.Box.FillStyle = EmfBoxControl.EmfBox.FillStyleConstants.Solid
+            h.Box.FillColor = Color.Red
+            h.Box.ForeColor = Color.Red
+            h.Box.DrawRectangle(10, 0, 20, 20)
+            h.Box.AppendDraw(New RectangleF(0, 0, 10, 10), 2)
+            h.Box.EndDraw()
+            Dim r = h.Records()
+            Assert.Equal(2, r.Where(Function(x) x.Type = EMR_RECTANGLE).Count())
+            Assert.Equal(400, CInt(r(0).Int(6) * 96 / 2540))
+            Using shown As Bitmap = h.Shown()
+                Assert.Equal(Color.Blue.ToArgb(), shown.GetPixel(50, 50).ToArgb())
+                Assert.Equal(Color.Red.ToArgb(), shown.GetPixel(150, 50).ToArgb())
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ResumeDrawGoesOnWithTheFinishedDrawing()
+        Using h As New Host()
+            Assert.False(h.Box.ResumeDraw())
+            Saved(h, Color.Blue, True)
+            Assert.True(h.Box.ResumeDraw())
+            Assert.NotEqual(0, h.Box.hdc())
+            h.Box.FillColor = Color.Red
+            h.Box.ForeColor = Color.Red
+            h.Box.DrawEllipse(6, 1, 9, 9)
+            h.Box.EndDraw()
+            Dim types = EmfRecord.Types(h.Records())
+            Assert.Equal(1, types.Where(Function(t) t = EMR_RECTANGLE).Count())
+            Assert.Equal(1, types.Where(Function(t) t = EMR_ELLIPSE).Count())
+            Using shown As Bitmap = h.Shown()
+                Assert.Equal(Color.Blue.ToArgb(), shown.GetPixel(50, 50).ToArgb())
+                Assert.Equal(Color.Red.ToArgb(), shown.GetPixel(150, 50).ToArgb())
+            End Using
+        End Using
+    End Sub
+End Class
