@@ -10,6 +10,7 @@
  *    EMF on the X CLIPBOARD selection as image/x-emf. kernel32: lstrlenA, RtlMoveMemory.
  * Handles are 32-bit: the Mono start (monohost.c) keeps the heap under 2 GiB. */
 #define _GNU_SOURCE
+#include <dlfcn.h>
 #include <math.h>
 #include <stddef.h>
 #include <pthread.h>
@@ -1292,8 +1293,26 @@ int GetDeviceCaps(int hdc, int i) {
 }
 
 /* ---- user32: windows and the clipboard on X ---- */
+/* The X connection of Mono's Windows Forms (XplatUIX11.DisplayHandle), read through the Mono
+ * runtime, so that a border drawn here reaches the X server after the one Mono drew before
+ * WM_NCPAINT; a connection of its own where there is none. */
 static Display *dpy;
-static Display *x_display(void) { if (!dpy) dpy = XOpenDisplay(NULL); return dpy; }
+static Display *x_display(void) {
+    void *(*image)(const char *) = dlsym(RTLD_DEFAULT, "mono_image_loaded");
+    void *(*klass)(void *, const char *, const char *) = dlsym(RTLD_DEFAULT, "mono_class_from_name");
+    void *(*field)(void *, const char *) = dlsym(RTLD_DEFAULT, "mono_class_get_field_from_name");
+    void *(*vtable)(void *, void *) = dlsym(RTLD_DEFAULT, "mono_class_vtable");
+    void *(*domain)(void) = dlsym(RTLD_DEFAULT, "mono_domain_get");
+    void (*get)(void *, void *, void *) = dlsym(RTLD_DEFAULT, "mono_field_static_get_value");
+    void *img, *c, *f, *vt;
+    if (dpy) return dpy;
+    if (image && klass && field && vtable && domain && get && (img = image("System.Windows.Forms")) &&
+        (c = klass(img, "System.Windows.Forms", "XplatUIX11")) && (f = field(c, "DisplayHandle")) &&
+        (vt = vtable(domain(), c)))
+        get(vt, f, &dpy);
+    if (!dpy) dpy = XOpenDisplay(NULL);
+    return dpy;
+}
 int GetWindowDC(int hwnd) {
     void *g = NULL;
     pthread_mutex_lock(&lock);
