@@ -492,8 +492,7 @@ static void dev_poly(DC *d, int type, const PF *pt, int n) {
 }
 static void dev_lineto(DC *d, float x, float y) {
     Path f = {0};
-    if (!(d->inpath && d->path.n && d->path.t[d->path.n - 1] != PT_MOVE)) path_add(&f, d->s.cp.X, d->s.cp.Y, PT_MOVE);
-    if (d->inpath && d->path.n && d->path.t[d->path.n - 1] == PT_MOVE) { f.n = 0; }
+    fig_start(d, &f);
     path_add(&f, x, y, PT_LINE); d->s.cp.X = x; d->s.cp.Y = y;
     figure(d, &f, 0);
 }
@@ -1016,18 +1015,18 @@ int DeleteDC(int hdc) {
 int CopyImage(int h, int type, int w, int hh, int flags) { void *c = NULL; if (h) GdipCloneImage(H2P(h), &c); return P2H(c); }
 
 /* ---- exported: attributes ---- */
-static int set_attr(int hdc, int type, int v, int *field) {
+static int set_attr(int hdc, int type, int v, size_t field) {
     pthread_mutex_lock(&lock);
     DC *d = dc_of(hdc); int old = 0;
     if (d) {
-        int *f = (int *)((BYTE *)&d->s + (size_t)field);
+        int *f = (int *)((BYTE *)&d->s + field);
         old = *f; *f = v;
         if (d->kind == DC_REC) rec_simple(d, type, 1, &v);
     }
     pthread_mutex_unlock(&lock);
     return old;
 }
-#define FIELD(m) ((int *)offsetof(DcState, m))
+#define FIELD(m) offsetof(DcState, m)
 int SetTextColor(int hdc, int c) { return set_attr(hdc, EMR_SETTEXTCOLOR, c, FIELD(tc)); }
 int SetBkColor(int hdc, int c) { return set_attr(hdc, EMR_SETBKCOLOR, c, FIELD(bc)); }
 int SetBkMode(int hdc, int m) { return set_attr(hdc, EMR_SETBKMODE, m, FIELD(bkm)); }

@@ -57,16 +57,23 @@ Public Class RecordingTests
             b.DrawChord(New RectangleF(1, 1, 4, 4), New PointF(5, 3), New PointF(3, 1))
             b.DrawPie(New RectangleF(1, 1, 4, 4), New PointF(5, 3), New PointF(3, 1))
             b.DrawPixel(New PointF(1, 1), Color.Blue)
+            b.DrawPixel(New PointF(1, 1))
+            b.DrawPixel(1, 1)
+            b.DrawPixel(1, 1, Color.Red)
             b.FloodFillBorder(New PointF(2, 2), Color.Black)
+            b.FloodFillBorder(2, 2, Color.Black)
             b.FloodFillSurface(2, 2, Color.White)
+            b.FloodFillSurface(New PointF(2, 2), Color.White)
             b.EndDraw()
             Dim types = EmfRecord.Types(h.Records())
             For Each t As Integer In {EMR_MOVETOEX, EMR_LINETO, EMR_RECTANGLE, 44, EMR_ELLIPSE, 45, 55, 46, 47, 15, 53}
                 Assert.Contains(t, types)
             Next
-            For Each t As Integer In {EMR_ELLIPSE, 45, 47, 53}
+            For Each t As Integer In {EMR_ELLIPSE, 45, 47}
                 Assert.Equal(2, types.Where(Function(x) x = t).Count())
             Next
+            Assert.Equal(4, types.Where(Function(x) x = 15).Count())
+            Assert.Equal(4, types.Where(Function(x) x = 53).Count())
         End Using
     End Sub
 
