@@ -75,8 +75,8 @@ Public Class OutputTests
         Using h As New Host()
             Assert.Null(h.Box.EmfPicture)
             Draw(h)
-            ' libgdiplus draws a metafile itself, and only some of its records; the picture is
-            ' checked through its header here.
+            ' libgdiplus draws a Metafile with a player of its own, which draws nothing of an EMF
+            ' here; the picture is checked through its header, and DrawImage must not fail.
             Using m As Imaging.Metafile = h.Box.EmfPicture, target As New Bitmap(200, 100)
                 Dim header As Imaging.MetafileHeader = m.GetMetafileHeader()
                 Assert.True(header.IsEmf())
