@@ -224,7 +224,7 @@ static UI argb(UI cr) { return 0xFF000000u | ((cr & 0xFF) << 16) | (cr & 0xFF00)
 
 static void *gp_pen(DC *d) {
     Obj *o = d->s.pen; int st = o->style & 0xF;
-    if (!o || st == 5) return NULL;
+    if (st == 5) return NULL;   /* PS_NULL */
     void *pen; float w = o->width > 1 ? o->width : 1;
     GdipCreatePen1(argb(o->color), w, 0, &pen);
     if (st >= 1 && st <= 4) GdipSetPenDashStyle(pen, st);
@@ -994,11 +994,10 @@ int GetObjectA(int h, int size, void *out) {
         r = sizeof(LFA);
     } else if (!o && h && size == (int)sizeof(LFA)) {   /* a GpFont* from Font.ToHfont */
         if (!GdipGetLogFontA(H2P(h), scratch(), out)) r = size;
-    } else if (!o && h && size >= 24) {                 /* a GpBitmap* from Bitmap.GetHbitmap */
+    } else if (!o && h && size >= 28) {                 /* a GpBitmap* from Bitmap.GetHbitmap */
         UI w = 0, hh = 0; int *bm = out;
         if (!GdipGetImageWidth(H2P(h), &w) && !GdipGetImageHeight(H2P(h), &hh)) {
             memset(out, 0, size); bm[1] = w; bm[2] = hh; bm[3] = w * 4; bm[4] = 1; bm[5] = 32; r = size;
-            if (size == 24) ((short *)out)[8] = 1, ((short *)out)[9] = 32;
         }
     }
     pthread_mutex_unlock(&lock);
