@@ -52,15 +52,16 @@ Friend Class Host
         Return EmfRecord.Read(p)
     End Function
 
-    ''' <summary>The control's client area as it shows on the screen.</summary>
-    Public Function Shown() As Bitmap
+    ''' <summary>The colours (ARGB) at these points of the control's client area on the screen.</summary>
+    Public Function ShownAt(ByVal ParamArray points() As Point) As Integer()
         Box.Refresh()
         Application.DoEvents()
-        Dim shot As New Bitmap(Box.ClientSize.Width, Box.ClientSize.Height)
-        Using g As Graphics = Graphics.FromImage(shot)
-            g.CopyFromScreen(Box.PointToScreen(Point.Empty), Point.Empty, shot.Size)
+        Using shot As New Bitmap(Box.ClientSize.Width, Box.ClientSize.Height)
+            Using g As Graphics = Graphics.FromImage(shot)
+                g.CopyFromScreen(Box.PointToScreen(Point.Empty), Point.Empty, shot.Size)
+            End Using
+            Return points.Select(Function(p) shot.GetPixel(p.X, p.Y).ToArgb()).ToArray()
         End Using
-        Return shot
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -28,10 +28,8 @@ Public Class MetafileTests
             Assert.Equal({0, 0, 4, 2, &HCC0020, 80, 40}, {blts(0).Int(4), blts(0).Int(5), blts(0).Int(8), blts(0).Int(9), blts(0).Int(15), blts(0).Int(16), blts(0).Int(17)})
             Assert.Equal(&H660046, blts(1).Int(15))
             Assert.Equal({3, 4}, r.Where(Function(x) x.Type = 21).Select(Function(x) x.Int(0)).ToArray())
-            Using shown As Bitmap = h.Shown()
-                Assert.Equal(Color.Red.ToArgb(), shown.GetPixel(5, 5).ToArgb())
-                Assert.Equal(Color.Lime.ToArgb(), shown.GetPixel(75, 35).ToArgb())
-            End Using
+            Assert.Equal({Color.Red.ToArgb(), Color.Lime.ToArgb()},
+                         h.ShownAt(New Point(5, 5), New Point(75, 35)))
         End Using
     End Sub
 
@@ -48,11 +46,8 @@ Public Class MetafileTests
             Dim types = EmfRecord.Types(h.Records())
             Assert.Equal(2, types.Where(Function(t) t = EMR_SAVEDC).Count())
             Assert.Equal(2, types.Where(Function(t) t = EMR_RECTANGLE).Count())
-            Using shown As Bitmap = h.Shown()
-                Assert.Equal(Color.Blue.ToArgb(), shown.GetPixel(20, 50).ToArgb())
-                Assert.Equal(Color.Blue.ToArgb(), shown.GetPixel(110, 50).ToArgb())
-                Assert.Equal(Color.White.ToArgb(), shown.GetPixel(160, 50).ToArgb())
-            End Using
+            Assert.Equal({Color.Blue.ToArgb(), Color.Blue.ToArgb(), Color.White.ToArgb()},
+                         h.ShownAt(New Point(20, 50), New Point(110, 50), New Point(160, 50)))
         End Using
     End Sub
 
@@ -62,9 +57,8 @@ Public Class MetafileTests
             Dim p As String = Saved(h, Color.Blue, True)
             h.Box.ClearDraw()
             h.Box.LoadEmf(p)
-            Using shown As Bitmap = h.Shown()
-                Assert.Equal(Color.Blue.ToArgb(), shown.GetPixel(50, 50).ToArgb())
-            End Using
+            Assert.Equal({Color.Blue.ToArgb()},
+                         h.ShownAt(New Point(50, 50)))
             Assert.Equal(1, EmfRecord.Types(h.Records()).Where(Function(t) t = EMR_RECTANGLE).Count())
             Dim other As String = Saved(h, Color.Red, False)
             h.Box.StartDraw(0, 0, 10, 10)
@@ -94,10 +88,8 @@ Public Class MetafileTests
             Dim r = h.Records()
             Assert.Equal(2, r.Where(Function(x) x.Type = EMR_RECTANGLE).Count())
             Assert.Equal(400, CInt(r(0).Int(6) * 96 / 2540))
-            Using shown As Bitmap = h.Shown()
-                Assert.Equal(Color.Blue.ToArgb(), shown.GetPixel(50, 50).ToArgb())
-                Assert.Equal(Color.Red.ToArgb(), shown.GetPixel(150, 50).ToArgb())
-            End Using
+            Assert.Equal({Color.Blue.ToArgb(), Color.Red.ToArgb()},
+                         h.ShownAt(New Point(50, 50), New Point(150, 50)))
         End Using
     End Sub
 
@@ -115,10 +107,8 @@ Public Class MetafileTests
             Dim types = EmfRecord.Types(h.Records())
             Assert.Equal(1, types.Where(Function(t) t = EMR_RECTANGLE).Count())
             Assert.Equal(1, types.Where(Function(t) t = EMR_ELLIPSE).Count())
-            Using shown As Bitmap = h.Shown()
-                Assert.Equal(Color.Blue.ToArgb(), shown.GetPixel(50, 50).ToArgb())
-                Assert.Equal(Color.Red.ToArgb(), shown.GetPixel(150, 50).ToArgb())
-            End Using
+            Assert.Equal({Color.Blue.ToArgb(), Color.Red.ToArgb()},
+                         h.ShownAt(New Point(50, 50), New Point(150, 50)))
         End Using
     End Sub
 End Class

@@ -17,10 +17,8 @@ Public Class RecordingTests
             ' The frame is in 0.01 mm of the 96 dpi reference screen: 400 x 200 pixels.
             Assert.Equal(400, CInt(header.Int(6) * 96 / 2540))
             Assert.Equal(200, CInt(header.Int(7) * 96 / 2540))
-            Using shown As Bitmap = h.Shown()
-                Assert.Equal(Color.Red.ToArgb(), shown.GetPixel(100, 50).ToArgb())
-                Assert.Equal(Color.White.ToArgb(), shown.GetPixel(100, 20).ToArgb())
-            End Using
+            Assert.Equal({Color.Red.ToArgb(), Color.White.ToArgb()},
+                         h.ShownAt(New Point(100, 50), New Point(100, 20)))
         End Using
     End Sub
 

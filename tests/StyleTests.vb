@@ -133,10 +133,8 @@ Public Class StyleTests
             Dim brush As EmfRecord = r.Single(Function(x) x.Type = 94)
             Assert.Equal({8, 8}, {BitConverter.ToInt32(brush.Bytes, 36), BitConverter.ToInt32(brush.Bytes, 40)})
             Assert.Equal(&HF00021, r.Single(Function(x) x.Type = 76).Int(8))
-            Using shown As Bitmap = h.Shown()
-                Assert.Equal(Color.Yellow.ToArgb(), shown.GetPixel(5, 5).ToArgb())
-                Assert.Equal(Color.Red.ToArgb(), shown.GetPixel(48, 24).ToArgb())
-            End Using
+            Assert.Equal({Color.Yellow.ToArgb(), Color.Red.ToArgb()},
+                         h.ShownAt(New Point(5, 5), New Point(48, 24)))
         End Using
     End Sub
 
