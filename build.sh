@@ -26,7 +26,7 @@ build)
 test)
     dotnet build "$root/tests/EmfBoxControl.Tests.vbproj" -nologo -v q -o "$out/tests"
     runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
-    run "$runner" "$out/tests/EmfBoxControl.Tests.dll" -parallel none -noshadow ;;
+    run "$runner" "$out/tests/EmfBoxControl.Tests.exe" -parallel none -noshadow ;;
 example)
     shift
     dotnet build "$root/example/EmfBoxExample.vbproj" -nologo -v q -o "$out/example"

@@ -1905,10 +1905,10 @@ NoEpsFile:
         Dim r(3) As Integer
 
         If Me.hdcEmf <> 0 Then
-            r(0) = PixelsFromX(X1)
-            r(1) = PixelsFromY(Y1)
-            r(2) = PixelsFromX(X2)
-            r(3) = PixelsFromY(Y2)
+            r(0) = CX(X1)
+            r(1) = CY(Y1)
+            r(2) = CX(X2)
+            r(3) = CY(Y2)
 
             ' 0 leaves the DC's current stretch mode unchanged.
             If StretchBltMode <> 0 Then
@@ -1949,10 +1949,10 @@ NoEpsFile:
 
         If Me.hdcEmf = 0 Then Exit Sub
 
-        r(0) = PixelsFromX(X1)
-        r(1) = PixelsFromY(Y1)
-        r(2) = PixelsFromX(X2)
-        r(3) = PixelsFromY(Y2)
+        r(0) = CX(X1)
+        r(1) = CY(Y1)
+        r(2) = CX(X2)
+        r(3) = CY(Y2)
 
         PlayEnhMetaFile(Me.hdcEmf, picSrc.GetHenhmetafile, r(0))
     End Sub
@@ -2271,7 +2271,7 @@ NoEpsFile:
 
                 Dim hL As Integer = CreateFontIndirectA(lfWork(0))
                 Dim hO As Integer = SelectObject(hdcPath, hL)
-                TextOutA(hdcPath, CX(X), CYY(Y), Text, lstrlenA(Text))
+                TextOutA(hdcPath, CX(X), CY(Y), Text, lstrlenA(Text))
                 SelectObject(hdcPath, hO)
 
                 DeleteObject(hL)
@@ -3409,7 +3409,7 @@ NoEpsFile:
         ReDim bt(n - 1)
         GetPath(hdcPath, pt(0, 0), bt(0), n)
         For i = 0 To n - 1
-            pt(i, 1) = ky * zyy - pt(i, 1)
+            pt(i, 1) = ky * (zyy - zy) - pt(i, 1)
         Next
 
         If bEpsPathOpen = False Then

@@ -121,7 +121,7 @@ typedef struct Obj {
 typedef struct { int n, cap; PF *p; BYTE *t; } Path;
 
 typedef struct { Obj *pen, *brush, *font; UI tc, bc; int bkm, rop, pfm, ta, sbm; float miter; PF cp;
-                 float xf[6]; UI gstate; } DcState;
+                 float xf[6]; UI gstate; int mm; PF we, wo, ve, vo; } DcState;
 
 typedef struct DC {
     int kind; int key;              /* key: the HDC value for device DCs */
@@ -182,7 +182,7 @@ static void state_init(DcState *s) {
     memset(s, 0, sizeof *s);
     s->pen = &stock[7]; s->brush = &stock[0]; s->font = &stock[13];
     s->bc = 0xFFFFFF; s->bkm = 2; s->rop = 13; s->pfm = 1; s->miter = 10; s->sbm = 1;
-    s->xf[0] = s->xf[3] = 1;
+    s->xf[0] = s->xf[3] = 1; s->mm = 1; s->we.X = s->we.Y = s->ve.X = s->ve.Y = 1;
 }
 static DC *new_dc(int kind) { DC *d = calloc(1, sizeof *d); d->kind = kind; state_init(&d->s); return d; }
 
@@ -321,7 +321,8 @@ static void arc_geom(const int *r, float *cx, float *cy, float *rx, float *ry, d
 
 /* ---- EMF recording ---- */
 enum { EMR_HEADER = 1, EMR_POLYBEZIER, EMR_POLYGON, EMR_POLYLINE, EMR_POLYBEZIERTO, EMR_POLYLINETO,
-       EMR_EOF = 14, EMR_SETPIXELV, EMR_SETBKMODE = 18, EMR_SETPOLYFILLMODE, EMR_SETROP2,
+       EMR_SETWINDOWEXTEX = 9, EMR_SETWINDOWORGEX, EMR_SETVIEWPORTEXTEX, EMR_SETVIEWPORTORGEX,
+       EMR_EOF = 14, EMR_SETPIXELV, EMR_SETMAPMODE = 17, EMR_SETBKMODE = 18, EMR_SETPOLYFILLMODE, EMR_SETROP2,
        EMR_SETSTRETCHBLTMODE, EMR_SETTEXTALIGN, EMR_SETTEXTCOLOR = 24, EMR_SETBKCOLOR,
        EMR_MOVETOEX = 27, EMR_SAVEDC = 33, EMR_RESTOREDC, EMR_SETWORLDTRANSFORM,
        EMR_MODIFYWORLDTRANSFORM, EMR_SELECTOBJECT, EMR_CREATEPEN, EMR_CREATEBRUSHINDIRECT,
@@ -449,6 +450,7 @@ static void fig_start(DC *d, Path *f) {   /* a figure that continues from the cu
 static void dev_shape(DC *d, int type, const int *v) {
     Path f = {0}; float cx, cy, rx, ry; double a1, sw;
     int l = v[0], t = v[1], r = v[2], b = v[3];
+    if (type == EMR_ROUNDRECT) { l = fmin(v[0], v[2]); r = fmax(v[0], v[2]); t = fmin(v[1], v[3]); b = fmax(v[1], v[3]); }   /* as GDI orders them */
     switch (type) {
     case EMR_RECTANGLE:
         path_add(&f, l, t, PT_MOVE); path_add(&f, r, t, PT_LINE); path_add(&f, r, b, PT_LINE); path_add(&f, l, b, PT_LINE | PT_CLOSE);
@@ -554,19 +556,18 @@ static void *gp_from_bytes(const BYTE *b, int n) {
     close(fd); unlink(name);
     return gp;
 }
-/* libgdiplus keeps nBytes - nSize bytes of a loaded metafile, from the end of the header fields it
- * read on (the tail of the file is cut off). Where it keeps them in its GpMetafile, and from which
- * offset, is found once from a metafile made here. */
-static int data_skip;
+/* libgdiplus reads 88 header bytes of a metafile, or 100 where its nSize holds the first
+ * extension, then keeps nBytes - nSize bytes from there (the tail of the file is cut off), with
+ * nSize set to where it found the description or the records to start. Where it keeps them in
+ * its GpMetafile is found once from a metafile made here. */
+static int data_skip(const BYTE *hdr) { return R32(hdr, 44) >= 100 ? 100 : 88; }
 static void calibrate(const BYTE *b, int n, void *gp) {
     BYTE hdr[256];
     if (GdipGetMetafileHeaderFromMetafile(gp, hdr)) return;
     int want = n - R32(hdr, 44);
     for (int off = 0; off < 1024 && data_off < 0; off += 8) {
         BYTE *q = (BYTE *)gp + off;
-        if (*(int *)(q + 8) != want || !*(BYTE **)q) continue;
-        for (int skip = 88; skip <= 108 && data_off < 0; skip += 4)
-            if (!memcmp(*(BYTE **)q, b + skip, want)) { data_off = off; data_skip = skip; }
+        if (*(int *)(q + 8) == want && *(BYTE **)q && !memcmp(*(BYTE **)q, b + data_skip(hdr), want)) data_off = off;
     }
 }
 static Emf *emf_of(void *gp) { for (int i = 0; i < nemf; i++) if (emfs[i].gp == gp) return &emfs[i]; return NULL; }
@@ -577,20 +578,21 @@ static int keep_emf(BYTE *b, int n) {
     emfs = realloc(emfs, (nemf + 1) * sizeof *emfs); emfs[nemf].gp = gp; emfs[nemf].b = b; emfs[nemf++].n = n;
     return P2H(gp);
 }
+int CreateEnhMetaFileA(int, int, int *, const char *); int CloseEnhMetaFile(int); int DeleteEnhMetaFile(int);
 /* The bytes of any metafile handle: ours, or one that System.Drawing made. The caller frees them. */
 static BYTE *emf_bytes(int h, int *n) {
     void *gp = H2P(h); Emf *e = emf_of(gp); BYTE hdr[256];
     if (!gp) return NULL;
     if (e) { BYTE *b = malloc(e->n); memcpy(b, e->b, e->n); *n = e->n; return b; }
+    if (data_off < 0) { int r[4] = {0, 0, 1, 1}; DeleteEnhMetaFile(CloseEnhMetaFile(CreateEnhMetaFileA(0, 0, r, ""))); }
     if (data_off < 0 || GdipGetMetafileHeaderFromMetafile(gp, hdr) || R32(hdr, 0) < 3 || R32(hdr, 0) > 5) return NULL;
     BYTE *data = *(BYTE **)((BYTE *)gp + data_off); int len = *(int *)((BYTE *)gp + data_off + 8);
-    int nd = R32(hdr, 100), od = R32(hdr, 104), hs = 88, off;
-    BYTE *b = calloc(1, data_skip + len + 20);
-    memcpy(b, hdr + 40, 88); memcpy(b + data_skip, data, len);
-    if (data_skip >= 108) { W32(b, 100, R32(b, 80) * 1000); W32(b, 104, R32(b, 84) * 1000); }
-    if (nd > 0 && od >= 88 && od + 2 * nd <= data_skip + len) hs = od + 2 * nd;   /* the description follows */
+    int skip = data_skip(hdr), nd = R32(hdr, 100), od = R32(hdr, 104), hs = R32(hdr, 44), off;
+    BYTE *b = calloc(1, skip + len + 20);
+    memcpy(b, hdr + 40, 88); memcpy(b + skip, data, len);
+    if (nd > 0 && od >= 88 && od + 2 * nd <= skip + len) hs = od + 2 * nd;   /* the description follows */
     W32(b, 4, (hs + 3) & ~3);
-    for (off = 0; rec_ok(b, data_skip + len, off) && R32(b, off) != EMR_EOF; off += R32(b, off + 4)) {}
+    for (off = 0; rec_ok(b, skip + len, off) && R32(b, off) != EMR_EOF; off += R32(b, off + 4)) {}
     BYTE *eof = b + off; memset(eof, 0, 20);   /* the EOF record, whose tail libgdiplus left out */
     W32(eof, 0, EMR_EOF); W32(eof, 4, 20); W32(eof, 12, 16); W32(eof, 16, 20);
     *n = off + 20; W32(b, 48, *n);
@@ -665,8 +667,36 @@ static void frame_map(const BYTE *b, const int *r, float *m) {
     float sx = (r[2] - r[0]) / (fx1 - fx0 ? fx1 - fx0 : 1), sy = (r[3] - r[1]) / (fy1 - fy0 ? fy1 - fy0 : 1);
     m[0] = sx; m[1] = 0; m[2] = 0; m[3] = sy; m[4] = r[0] - fx0 * sx; m[5] = r[1] - fy0 * sy;
 }
-static void apply_xf(DC *d) {
-    float m[6]; void *mx; xf_mul(d->s.xf, d->base, m);
+/* The records that set how a file's coordinates reach its device: the world transform and the
+ * map mode's window and viewport. They change s and return 1. */
+static int page_rec(DcState *s, const BYTE *r) {
+    int type = R32(r, 0), v0 = R32(r, 8), v1 = R32(r, 12);
+    switch (type) {
+    case EMR_SETWORLDTRANSFORM: memcpy(s->xf, r + 8, 24); return 1;
+    case EMR_MODIFYWORLDTRANSFORM: {
+        float m[6]; memcpy(m, r + 8, 24); int mode = R32(r, 32);
+        if (mode == 1) { float id[6] = {1, 0, 0, 1, 0, 0}; memcpy(s->xf, id, sizeof id); }
+        else if (mode == 2) xf_mul(m, s->xf, s->xf);
+        else if (mode == 3) xf_mul(s->xf, m, s->xf);
+        else if (mode == 4) memcpy(s->xf, m, 24);
+        return 1; }
+    case EMR_SETMAPMODE: s->mm = v0; return 1;
+    case EMR_SETWINDOWEXTEX: case EMR_SETVIEWPORTEXTEX: if (!v0 || !v1) return 1;   /* fall through */
+    case EMR_SETWINDOWORGEX: case EMR_SETVIEWPORTORGEX:
+        (&s->we)[type - EMR_SETWINDOWEXTEX].X = v0; (&s->we)[type - EMR_SETWINDOWEXTEX].Y = v1; return 1;
+    }
+    return 0;
+}
+/* The world transform, then the window-to-viewport mapping of the map mode. */
+static void page_xf(const DcState *s, float *m) {
+    float sx = 1, sy = 1;
+    if (s->mm == 7 || s->mm == 8) { sx = s->ve.X / s->we.X; sy = s->ve.Y / s->we.Y; }
+    if (s->mm == 7) { float k = fminf(fabsf(sx), fabsf(sy)); sx = copysignf(k, sx); sy = copysignf(k, sy); }   /* isotropic */
+    float map[6] = {sx, 0, 0, sy, s->vo.X - s->wo.X * sx, s->vo.Y - s->wo.Y * sy};
+    xf_mul(s->xf, map, m);
+}
+static void apply_xf(DC *d) {   /* then the frame */
+    float m[6]; void *mx; page_xf(&d->s, m); xf_mul(m, d->base, m);
     GdipCreateMatrix2(m[0], m[1], m[2], m[3], m[4], m[5], &mx); GdipSetWorldTransform(d->g, mx); GdipDeleteMatrix(mx);
 }
 static Obj *rec_obj(const BYTE *r) {   /* an object described by a creation record */
@@ -738,6 +768,7 @@ static void dib_draw(DC *d, const BYTE *r, int x, int y, int w, int h, int sx, i
 static void play_dev(DC *d, const BYTE *r) {
     int type = R32(r, 0), v[8]; PF *p; int n;
     for (int i = 0; i < 8; i++) v[i] = R32(r, 8 + 4 * i);
+    if (page_rec(&d->s, r)) { apply_xf(d); return; }
     switch (type) {
     case EMR_POLYBEZIER: case EMR_POLYGON: case EMR_POLYLINE: case EMR_POLYBEZIERTO: case EMR_POLYLINETO:
         n = R32(r, 24); p = rec_pts(r, 28, n); dev_poly(d, type, p, n); free(p); break;
@@ -756,14 +787,6 @@ static void play_dev(DC *d, const BYTE *r) {
         int k = v[0] < 0 ? d->sp + v[0] : v[0] - 1;
         if (k >= 0 && k < d->sp) { UI gs = d->stack[k].gstate; d->s = d->stack[k]; d->sp = k; GdipRestoreGraphics(d->g, gs); apply_xf(d); }
         break; }
-    case EMR_SETWORLDTRANSFORM: memcpy(d->s.xf, r + 8, 24); apply_xf(d); break;
-    case EMR_MODIFYWORLDTRANSFORM: {
-        float m[6]; memcpy(m, r + 8, 24); int mode = R32(r, 32);
-        if (mode == 1) { float id[6] = {1, 0, 0, 1, 0, 0}; memcpy(d->s.xf, id, sizeof id); }
-        else if (mode == 2) xf_mul(m, d->s.xf, d->s.xf);
-        else if (mode == 3) xf_mul(d->s.xf, m, d->s.xf);
-        else if (mode == 4) memcpy(d->s.xf, m, 24);
-        apply_xf(d); break; }
     case EMR_SELECTOBJECT:
         if ((UI)v[0] & 0x80000000u) select_into(d, &stock[(v[0] & 0xFF) % 20]);
         else if (v[0] > 0 && v[0] < d->ntab) select_into(d, d->tab[v[0]]);
@@ -813,11 +836,21 @@ static void play_dev(DC *d, const BYTE *r) {
     }
 }
 
-/* Records played into a recording DC join it, their objects renumbered. */
-typedef struct { DC *d; int *map; int nmap; } Join;
+/* Records played into a recording DC join it, their objects renumbered. The file's own world
+ * transform and map mode, followed through its SaveDC and RestoreDC, join as one world transform
+ * that ends in the frame's. EMF+ records are left out: they draw in the frame of their own file,
+ * and readers that meet them draw no EMF record after them. */
+typedef struct { DC *d; int *map; int nmap; float m[6]; DcState s, st[32]; int sp; } Join;
 static void play_rec(Join *j, const BYTE *r) {
-    int type = R32(r, 0), size = R32(r, 4);
-    if (type == EMR_HEADER || type == EMR_EOF) return;
+    int type = R32(r, 0), size = R32(r, 4), v0 = R32(r, 8);
+    if (type == EMR_HEADER || type == EMR_EOF || (type == EMR_GDICOMMENT && size >= 16 && R32(r, 12) == 0x2B464D45)) return;
+    if (page_rec(&j->s, r)) {
+        float m[6]; page_xf(&j->s, m); xf_mul(m, j->m, m);
+        BYTE *p = rec(j->d, EMR_SETWORLDTRANSFORM, 32); memcpy(p + 8, m, 24); return;
+    }
+    if (type == EMR_SAVEDC && j->sp < 32) j->st[j->sp++] = j->s;
+    int k = v0 < 0 ? j->sp + v0 : v0 - 1;
+    if (type == EMR_RESTOREDC && k >= 0 && k < j->sp) { j->s = j->st[k]; j->sp = k; }
     BYTE *p = rec(j->d, type, size); memcpy(p, r, size);
     switch (type) {
     case EMR_CREATEPEN: case EMR_CREATEBRUSHINDIRECT: case EMR_EXTCREATEFONTINDIRECTW:
@@ -835,10 +868,9 @@ static void play_rec(Join *j, const BYTE *r) {
     }
 }
 static void join_begin(Join *j, DC *d, const BYTE *b, const int *rect) {
-    float m[6]; frame_map(b, rect, m);
-    memset(j, 0, sizeof *j); j->d = d;
+    memset(j, 0, sizeof *j); j->d = d; state_init(&j->s); frame_map(b, rect, j->m);
     rec(d, EMR_SAVEDC, 8);
-    BYTE *p = rec(d, EMR_MODIFYWORLDTRANSFORM, 36); memcpy(p + 8, m, 24); W32(p, 32, 2);
+    BYTE *p = rec(d, EMR_MODIFYWORLDTRANSFORM, 36); memcpy(p + 8, j->m, 24); W32(p, 32, 2);
     bound(d, rect[0], rect[1]); bound(d, rect[2], rect[3]);
 }
 static void join_end(Join *j) {
@@ -1328,12 +1360,17 @@ int ReleaseDC(int hwnd, int hdc) {
     pthread_mutex_unlock(&lock);
     return hdc != 0;
 }
-/* A window handle of Mono's X11 driver is the client window; its parent holds the border. */
+/* A window handle of Mono's X11 driver is the client window; its parent holds the border. A
+ * form's client window runs on past its parent by the frame that Mono counts in the form's Size:
+ * the client area is the part inside the parent. */
 int GetClientRect(int hwnd, int *rc) {
-    Window root, win = (Window)(UI)hwnd; int x, y; UI w = 0, h = 0, bw, depth, ok = 0;
+    Window root, parent = 0, *kids = NULL, win = (Window)(UI)hwnd; int x, y, px, py; UI w = 0, h = 0, pw, ph, bw, depth, n, ok = 0;
     pthread_mutex_lock(&lock);
     x_display();
     if (dpy && XGetGeometry(dpy, win, &root, &x, &y, &w, &h, &bw, &depth)) ok = 1;
+    if (ok && XQueryTree(dpy, win, &root, &parent, &kids, &n) && parent && parent != root &&
+        XGetGeometry(dpy, parent, &root, &px, &py, &pw, &ph, &bw, &depth)) { w = fmin(w, (int)pw - x); h = fmin(h, (int)ph - y); }
+    if (kids) XFree(kids);
     rc[0] = rc[1] = 0; rc[2] = w; rc[3] = h;
     pthread_mutex_unlock(&lock);
     return ok;

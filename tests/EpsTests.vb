@@ -1,10 +1,11 @@
 ' Job 11, and the EPS side of jobs 6 and 7: with EPSFileName set, the drawing is also written
 ' as PostScript.
 Public Class EpsTests
-    Private Shared Function Eps(ByVal h As Host, ByVal draw As Action(Of EmfBoxControl.EmfBox)) As String()
+    Private Shared Function Eps(ByVal h As Host, ByVal draw As Action(Of EmfBoxControl.EmfBox),
+                                Optional ByVal y1 As Single = 0, Optional ByVal y2 As Single = 10) As String()
         Dim p As String = h.TempFile(".eps")
         h.Box.EPSFileName = p
-        h.Box.StartDraw(0, 0, 10, 10)
+        h.Box.StartDraw(0, y1, 10, y2)
         draw(h.Box)
         h.Box.EndDraw()
         Return File.ReadAllLines(p)
@@ -98,6 +99,31 @@ Public Class EpsTests
             Assert.True(lines.Take(clip).Count(Function(l) l.EndsWith("curveto")) >= 4)
             Assert.Equal("eoclip", lines(clip + 1))
             Assert.Equal("initclip", lines.Last())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PathsAndPathTextAreWhereTheFiguresAre()
+        ' Under Y1 <> 0 the path's points are placed like those of a plain figure (20 10 moveto).
+        Using h As New Host()
+            Dim lines = Eps(h, Sub(b)
+                                   b.DrawRectangle(1, 1, 3, 3)
+                                   b.BeginPath()
+                                   b.DrawRectangle(1, 1, 3, 3)
+                                   b.EndPath()
+                                   b.StrokePath()
+                               End Sub, 10, 0)
+            Assert.Equal(2, lines.Count(Function(l) l = "20 10 moveto"))
+            ' Text at Y = 2 of 0 to 10 lies in the upper half of the EPS page, inside a path too.
+            lines = Eps(h, Sub(b)
+                               b.BeginPath()
+                               b.DrawText(1, 2, "T")
+                               b.EndPath()
+                               b.StrokePath()
+                           End Sub)
+            Dim ys = lines.Where(Function(l) l.EndsWith("lineto")).Select(Function(l) CInt(l.Split(" "c)(1))).ToArray()
+            Assert.NotEmpty(ys)
+            Assert.All(ys, Sub(y) Assert.InRange(y, 60, 100))
         End Using
     End Sub
 

@@ -52,6 +52,78 @@ Public Class MetafileTests
     End Sub
 
     <Fact>
+    Public Sub DrawPicturePlacesItsRectangleLikeTheOtherFigures()
+        Using h As New Host(), pic As New Bitmap(4, 2)
+            Dim p As String = Saved(h, Color.Blue, True)
+            Using m As New Imaging.Metafile(p)
+                h.Box.StartDraw(0, 10, 10, 0)
+                h.Box.DrawPicture(pic, 1, 9, 5, 6)
+                h.Box.DrawPicture(m, 6, 9, 10, 1)
+                h.Box.EndDraw()
+            End Using
+            Dim blt = h.Records().Single(Function(x) x.Type = 81)
+            Assert.Equal({20, 10, 80, 30}, {blt.Int(4), blt.Int(5), blt.Int(16), blt.Int(17)})
+            Assert.Equal({Color.Blue.ToArgb(), Color.White.ToArgb()},
+                         h.ShownAt(New Point(130, 50), New Point(170, 50)))
+            h.Box.StartDraw(0, 0, 10, 10, 2)
+            h.Box.DrawPicture(pic, 1, 1, 5, 5)
+            h.Box.EndDraw()
+            blt = h.Records().Single(Function(x) x.Type = 81)
+            Assert.Equal({40, 20, 160, 80}, {blt.Int(4), blt.Int(5), blt.Int(16), blt.Int(17)})
+        End Using
+    End Sub
+
+    ''' <summary>Run as a program, the tests load the EMF file args(0) and save it as args(1).</summary>
+    Public Shared Sub Main(ByVal args() As String)
+        Using h As New Host()
+            h.Box.LoadEmf(args(0))
+            h.Box.SaveEmf(args(1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LoadEmfIsTheFirstThingOfANewProgram()
+        Using h As New Host()
+            Dim p As String = Saved(h, Color.Blue, True), copy As String = h.TempFile(".emf")
+            Dim start As New ProcessStartInfo(Process.GetCurrentProcess().MainModule.FileName,
+                String.Format("""{0}"" ""{1}"" ""{2}""", GetType(Host).Assembly.Location, p, copy)) With {.UseShellExecute = False}
+            Using child As Process = Process.Start(start)
+                Assert.True(child.WaitForExit(60000))
+            End Using
+            Assert.Equal(File.ReadAllBytes(p), File.ReadAllBytes(copy))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnEmfOfAnotherProgramIsShownSavedAndAppended()
+        ' LibreOffice's export of a red rectangle, a blue circle and green text: MM_ANISOTROPIC,
+        ' a 108-byte header and EMF+ comments, which the drawings it joins leave out.
+        Using h As New Host()
+            Dim p As String = Path.Combine(Path.GetDirectoryName(GetType(Host).Assembly.Location), "shapes-libreoffice.emf")
+            h.Box.LoadEmf(p)
+            For i As Integer = 1 To 2
+                Assert.Equal({Color.Red.ToArgb(), Color.Blue.ToArgb(), Color.White.ToArgb()},
+                             h.ShownAt(New Point(40, 20), New Point(150, 60), New Point(150, 10)))
+                Dim r = h.Records(), types = EmfRecord.Types(r)
+                Assert.Equal(10, types.Where(Function(t) t = 3).Count())
+                Assert.Equal(If(i = 1, 3, 0), r.Where(Function(x) x.Type = 70 AndAlso x.Int(1) = &H2B464D45).Count())
+                Assert.Contains(62, types)
+                Assert.Contains(84, types)
+                h.Box.AppendDraw(0, 0, 10, 10)
+                h.Box.EndDraw()
+            Next
+            ' Drawn into the right half, it is placed through its map mode, then the rectangle.
+            Using m As New Imaging.Metafile(p)
+                h.Box.StartDraw(0, 0, 10, 10)
+                h.Box.DrawPicture(m, 5, 0, 10, 10)
+                h.Box.EndDraw()
+            End Using
+            Assert.Equal({Color.White.ToArgb(), Color.Red.ToArgb(), Color.Blue.ToArgb()},
+                         h.ShownAt(New Point(40, 20), New Point(120, 20), New Point(174, 60)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LoadEmfShowsTheFileAndIsRefusedWhileRecording()
         Using h As New Host()
             Dim p As String = Saved(h, Color.Blue, True)

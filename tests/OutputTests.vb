@@ -145,6 +145,8 @@ Public Class OutputTests
             Next
             h.Box.PlayGetRect(h.Box.Handle.ToInt32())
             Assert.Equal(New Rectangle(Point.Empty, h.Box.ClientSize), h.Box.PlayBounds)
+            h.Box.PlayGetRect(h.Form.Handle.ToInt32())
+            Assert.Equal(New Rectangle(Point.Empty, h.Form.ClientSize), h.Box.PlayBounds)
             Assert.Equal(0, h.Reminders())
         End Using
     End Sub

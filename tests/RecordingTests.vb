@@ -76,6 +76,25 @@ Public Class RecordingTests
     End Sub
 
     <Fact>
+    Public Sub RoundRectanglesGivenBottomFirstAreShownAsTheOthers()
+        Using h As New Host()
+            h.Box.StartDraw(0, 20, 30, 0)
+            h.Box.FillStyle = EmfBoxControl.EmfBox.FillStyleConstants.Solid
+            h.Box.FillColor = Color.Red
+            h.Box.DrawRoundRect(2, 2, 12, 14, 6, 6)
+            h.Box.DrawRoundRect(16, 14, 26, 2, 6, 6)
+            h.Box.EndDraw()
+            ' Each is x 13 (107) to 80 (173), y 30 to 90 in pixels, its corners 20 x 15 pixels round.
+            Dim red As Integer = Color.Red.ToArgb(), white As Integer = Color.White.ToArgb()
+            For Each x As Integer In {0, 94}
+                Assert.Equal({white, white, red, red, white},
+                             h.ShownAt(New Point(x + 15, 32), New Point(x + 78, 88), New Point(x + 46, 32),
+                                       New Point(x + 46, 88), New Point(x + 46, 95)))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DataSeriesAreDrawnAsPolylinesBeziersAndPolygons()
         Using h As New Host()
             Dim b As EmfBoxControl.EmfBox = h.Box
