@@ -842,15 +842,17 @@ static void play_dev(DC *d, const BYTE *r) {
  * and readers that meet them draw no EMF record after them. */
 typedef struct { DC *d; int *map; int nmap; float m[6]; DcState s, st[32]; int sp; } Join;
 static void play_rec(Join *j, const BYTE *r) {
-    int type = R32(r, 0), size = R32(r, 4), v0 = R32(r, 8);
+    int type = R32(r, 0), size = R32(r, 4);
     if (type == EMR_HEADER || type == EMR_EOF || (type == EMR_GDICOMMENT && size >= 16 && R32(r, 12) == 0x2B464D45)) return;
     if (page_rec(&j->s, r)) {
         float m[6]; page_xf(&j->s, m); xf_mul(m, j->m, m);
         BYTE *p = rec(j->d, EMR_SETWORLDTRANSFORM, 32); memcpy(p + 8, m, 24); return;
     }
     if (type == EMR_SAVEDC && j->sp < 32) j->st[j->sp++] = j->s;
-    int k = v0 < 0 ? j->sp + v0 : v0 - 1;
-    if (type == EMR_RESTOREDC && k >= 0 && k < j->sp) { j->s = j->st[k]; j->sp = k; }
+    if (type == EMR_RESTOREDC) {
+        int k = R32(r, 8) < 0 ? j->sp + R32(r, 8) : R32(r, 8) - 1;
+        if (k >= 0 && k < j->sp) { j->s = j->st[k]; j->sp = k; }
+    }
     BYTE *p = rec(j->d, type, size); memcpy(p, r, size);
     switch (type) {
     case EMR_CREATEPEN: case EMR_CREATEBRUSHINDIRECT: case EMR_EXTCREATEFONTINDIRECTW:
