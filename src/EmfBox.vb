@@ -612,7 +612,7 @@ Partial Public Class EmfBox
     Private zy As Single
     Private zx As Single
     ''' <summary>
-    ''' Holds Y2 from StartDraw; CYY measures from it.
+    ''' Holds Y2 from StartDraw, AppendDraw or ChangeScale; CYY measures from it.
     ''' </summary>
     Private zyy As Single
     Private zw As Single
@@ -716,9 +716,10 @@ NoEpsFile:
         'すでに描画されているものを消去する
         If hdcEmf <> 0 Then
             ' Any open recording is closed and then deleted together with any finished metafile,
-            ' so StartDraw always begins empty.
+            ' so StartDraw always begins empty; its EPS file is closed too.
             hEmf = CloseEnhMetaFile(hdcEmf)
             hdcEmf = 0
+            If fidEPS <> 0 Then FileClose(fidEPS) : fidEPS = 0
         End If
         If hEmf <> 0 Then
             DeleteEnhMetaFile(hEmf)
@@ -927,6 +928,7 @@ NoEpsFile:
             zx = X1
             kx = rcEmf(2) / (X2 - X1)
             zy = Y1
+            zyy = Y2
             ky = rcEmf(3) / (Y2 - Y1)
             zw = X2 - X1
             zh = Y2 - Y1
@@ -1024,6 +1026,7 @@ NoEpsFile:
             zx = X1
             kx = rcEmfClip(2) / (X2 - X1)
             zy = Y1
+            zyy = Y2
             ky = rcEmfClip(3) / (Y2 - Y1)
             zw = X2 - X1
             zh = Y2 - Y1
@@ -1600,7 +1603,7 @@ NoEpsFile:
         System.ComponentModel.Browsable(False)> _
     Public ReadOnly Property ScaleBounds() As RectangleF
         Get
-            Dim r As New Rectangle(zx, zy, zw, zh)
+            Dim r As New RectangleF(zx, zy, zw, zh)
             Return r
         End Get
     End Property
@@ -1885,8 +1888,10 @@ NoEpsFile:
         End If
 
         Dim P As New Imaging.Metafile(FileName)
-        ' The handle is copied because disposing P frees the handle P holds.
-        hEmf = CopyEnhMetaFileA(P.GetHenhmetafile, 0)
+        ' GetHenhmetafile hands its handle to the caller, so it is deleted once it is copied.
+        Dim hP As IntPtr = P.GetHenhmetafile
+        hEmf = CopyEnhMetaFileA(hP, 0)
+        DeleteEnhMetaFile(hP)
         P.Dispose()
         Me.Refresh()
     End Sub
@@ -2211,7 +2216,7 @@ NoEpsFile:
         RoundRect(hdcEmf, CX(X1), CY(Y1), CX(X2), CY(Y2), kx * X3, ky * Y3)
         If fidEPS Then
             If bPathOpen Then
-                Rectangle(hdcPath, CX(X1), CY(Y1), CX(X2), CY(Y2))
+                RoundRect(hdcPath, CX(X1), CY(Y1), CX(X2), CY(Y2), kx * X3, ky * Y3)
             Else
                 EPSRoundRect(CX(X1), CYY(Y1), CX(X2), CYY(Y2), _
                     kx * X3, ky * Y3)
@@ -2267,6 +2272,7 @@ NoEpsFile:
                 ' too.
                 Dim pFont As Integer = MyBase.Font.ToHfont.ToInt32
                 GetObjectA(pFont, &H3C, lfWork(0))
+                DeleteObject(pFont)
                 lfWork(2) = Int(pFontRotation * 10)
 
                 Dim hL As Integer = CreateFontIndirectA(lfWork(0))
@@ -2283,6 +2289,7 @@ NoEpsFile:
                 Dim mTM As tagTEXTMETRIC
                 GetTextMetricsA(hdc, mTM)
                 p.ReleaseHdc()
+                p.Dispose()
 
                 ' With TextUseCP, the text continues from the current point of the EPS path, so no
                 ' newpath or moveto is written.
@@ -2873,9 +2880,11 @@ NoEpsFile:
         ' means an EPS file is being written.
         If fidEPS Then EPSUpdateFont()
         ' ToHfont makes a GDI font from the managed Font. GetObjectA copies its LOGFONT so the
-        ' escapement can be changed before a new font is created from it.
+        ' escapement can be changed before a new font is created from it; the GDI font is then
+        ' deleted.
         plf = MyBase.Font.ToHfont.ToInt32
         GetObjectA(plf, &H3C, LF(0))
+        DeleteObject(plf)
         ' The third LOGFONT field is the escapement in tenths of a degree, so 45.5° becomes 455.
         ' &H3C is the 60-byte ANSI LOGFONT, which LF(14) holds as 15 integers.
         LF(2) = Int(pFontRotation * 10)
@@ -3106,6 +3115,7 @@ NoEpsFile:
 
         plf = MyBase.Font.ToHfont.ToInt32
         GetObjectA(plf, &H3C, LF(0))
+        DeleteObject(plf)
         LF(2) = Int(pFontRotation * 10)
         lfHFont = CreateFontIndirectA(LF(0))
         ' Measures on hdcPath, which is set only between StartDraw, AppendDraw or ResumeDraw and
@@ -3125,6 +3135,7 @@ NoEpsFile:
 
         plf = MyBase.Font.ToHfont.ToInt32
         GetObjectA(plf, &H3C, LF(0))
+        DeleteObject(plf)
         LF(2) = Int(pFontRotation * 10)
         lfHFont = CreateFontIndirectA(LF(0))
         lfOrg = SelectObject(hdcPath, lfHFont)
@@ -3289,12 +3300,14 @@ NoEpsFile:
     'Penオブジェクトに変更があればコマンドを出力する
     'fidEPSの使用確認（呼び出し側)
     Private Sub EPSUpdatePen()
-        ' Static locals keep the values last written for as long as this instance lives. −1
-        ' matches no real value, so the first call writes width, colour and dash; later calls
-        ' write only what changed.
+        ' Static locals keep the values last written to this drawing's EPS file. −1 matches no
+        ' real value, so the first call writes width, colour and dash; later calls write only what
+        ' changed. StartDraw zeroes hPenOrg before its first UpdatePen, so each new file starts
+        ' again, as EPSUpdateFont does.
         Static PenStyle As Integer = -1             '前回のペンスタイル
         Static Width As Integer = -1                '前回の線の幅
         Static cColor As Integer = -1               '前回の線の色
+        If hPenOrg = 0 Then PenStyle = -1 : Width = -1 : cColor = -1
 
         If Width <> pDrawWidth Then
             'pixel->pointへの変換はレーザプリンタ or スクリーンにより異なる
@@ -3430,8 +3443,9 @@ NoEpsFile:
                             pt(i + 1, 0) & " " & pt(i + 1, 1) & " " & _
                             pt(i + 2, 0) & " " & pt(i + 2, 1) & " curveto")
                     ' A Bézier entry uses three points; together with the step at the end of the
-                    ' loop, i moves past all three.
+                    ' loop, i moves past all three. GDI marks a closed figure on the third point.
                     i += 2
+                    If bt(i) = 5 Then PrintLine(fidEPS, "closepath")
                 Case 5      'PT_BEZIERTO Or PT_CLOSEFIGURE
                     PrintLine(fidEPS, pt(i, 0) & " " & pt(i, 1) & " " & _
                             pt(i + 1, 0) & " " & pt(i + 1, 1) & " " & _

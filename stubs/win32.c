@@ -635,8 +635,7 @@ int CloseEnhMetaFile(int hdc) {
 int DeleteEnhMetaFile(int h) {
     pthread_mutex_lock(&lock);
     void *gp = H2P(h); Emf *e = emf_of(gp);
-    if (e) { free(e->b); *e = emfs[--nemf]; }
-    if (gp) GdipDisposeImage(gp);
+    if (e) { free(e->b); *e = emfs[--nemf]; GdipDisposeImage(gp); }   /* one System.Drawing made stays with its Metafile */
     pthread_mutex_unlock(&lock);
     return h != 0;
 }
@@ -990,6 +989,9 @@ static void lfa_to_w(const LFA *a, LFW *w) {
 int CreateFontIndirectA(const LFA *lf) {
     pthread_mutex_lock(&lock); Obj *o = new_obj(O_FONT); lfa_to_w(lf, &o->lf); pthread_mutex_unlock(&lock); return P2H(o);
 }
+/* Font.ToHfont under Mono lends the Font's own GpFont*: GetObjectA notes it, and DeleteObject
+ * leaves it to the Font. */
+static void *lent_font;
 int DeleteObject(int h) {
     pthread_mutex_lock(&lock);
     Obj *o = obj_of(h);
@@ -997,7 +999,8 @@ int DeleteObject(int h) {
         unbind(o);
         for (int i = 0; i < ndev; i++) drop_from(&devs[i]->s, o);
         reg_del(o); free(o->pix); free(o);
-    } else if (!o && h && !reg_has(H2P(h))) GdipDisposeImage(H2P(h));
+    } else if (h && H2P(h) == lent_font) lent_font = NULL;
+    else if (!o && h && !reg_has(H2P(h))) GdipDisposeImage(H2P(h));
     pthread_mutex_unlock(&lock);
     return h != 0;
 }
@@ -1027,7 +1030,7 @@ int GetObjectA(int h, int size, void *out) {
         for (int i = 0; i < 31 && o->lf.face[i]; i++) a->face[i] = o->lf.face[i] < 128 ? o->lf.face[i] : '?';
         r = sizeof(LFA);
     } else if (!o && h && size == (int)sizeof(LFA)) {   /* a GpFont* from Font.ToHfont */
-        if (!GdipGetLogFontA(H2P(h), scratch(), out)) r = size;
+        if (!GdipGetLogFontA(H2P(h), scratch(), out)) { r = size; lent_font = H2P(h); }
     } else if (!o && h && size >= 28) {                 /* a GpBitmap* from Bitmap.GetHbitmap */
         UI w = 0, hh = 0; int *bm = out;
         if (!GdipGetImageWidth(H2P(h), &w) && !GdipGetImageHeight(H2P(h), &hh)) {

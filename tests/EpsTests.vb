@@ -104,16 +104,21 @@ Public Class EpsTests
 
     <Fact>
     Public Sub PathsAndPathTextAreWhereTheFiguresAre()
-        ' Under Y1 <> 0 the path's points are placed like those of a plain figure (20 10 moveto).
+        ' Under Y1 <> 0 the path's points are placed like those of a plain figure (20 10 moveto),
+        ' and a round rectangle in a path keeps its four rounded corners.
         Using h As New Host()
             Dim lines = Eps(h, Sub(b)
                                    b.DrawRectangle(1, 1, 3, 3)
                                    b.BeginPath()
                                    b.DrawRectangle(1, 1, 3, 3)
+                                   b.DrawRoundRect(1, 1, 3, 3, 1, 1)
                                    b.EndPath()
                                    b.StrokePath()
                                End Sub, 10, 0)
             Assert.Equal(2, lines.Count(Function(l) l = "20 10 moveto"))
+            Assert.Contains("50 30 moveto", lines)
+            Assert.Equal(4, lines.Count(Function(l) l.EndsWith(" curveto")))
+            Assert.Equal("closepath", lines(Array.FindLastIndex(lines, Function(l) l.EndsWith(" curveto")) + 1))
             ' Text at Y = 2 of 0 to 10 lies in the upper half of the EPS page, inside a path too.
             lines = Eps(h, Sub(b)
                                b.BeginPath()
@@ -124,6 +129,46 @@ Public Class EpsTests
             Dim ys = lines.Where(Function(l) l.EndsWith("lineto")).Select(Function(l) CInt(l.Split(" "c)(1))).ToArray()
             Assert.NotEmpty(ys)
             Assert.All(ys, Sub(y) Assert.InRange(y, 60, 100))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChangeScaleAndAppendDrawPlaceTheEpsFiguresByTheNewBounds()
+        Using h As New Host()
+            Dim lines = Eps(h, Sub(b)
+                                   b.ChangeScale(0, 0, 10, 20)
+                                   b.DrawLine(0, 0, 10, 20)
+                                   b.AppendDraw(0, 10, 10, 30)
+                                   b.DrawLine(0, 10, 10, 30)
+                               End Sub)
+            Assert.Equal(2, lines.Count(Function(l) l = "0 100 moveto"))
+            Assert.Equal(2, lines.Count(Function(l) l = "200 0 lineto"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EachStartDrawBeginsItsEpsFileAgain()
+        ' A second file gets the unchanged pen again, and StartDraw during a recording closes the
+        ' file before it opens it anew.
+        Using h As New Host()
+            Dim line As Action(Of EmfBoxControl.EmfBox) = Sub(b)
+                                                              b.DrawWidth = 2
+                                                              b.DrawLine(0, 0, 10, 10)
+                                                          End Sub
+            Eps(h, line)
+            Dim lines = Eps(h, line)
+            For Each l As String In {"1.5 setlinewidth", "0 0 0 setrgbcolor", "[] 0 setdash"}
+                Assert.Contains(l, lines)
+            Next
+            h.Box.StartDraw(0, 0, 10, 10)
+            h.Box.DrawLine(1, 1, 2, 2)
+            h.Box.StartDraw(0, 0, 10, 10)
+            line(h.Box)
+            h.Box.EndDraw()
+            Assert.Empty(h.Messages)
+            lines = File.ReadAllLines(h.Box.EPSFileName)
+            Assert.Equal(1, lines.Count(Function(l) l.StartsWith("%!PS")))
+            Assert.Contains("0 100 moveto", lines)
         End Using
     End Sub
 

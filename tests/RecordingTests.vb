@@ -228,6 +228,8 @@ Public Class RecordingTests
             Assert.Equal(20, b.PixelsFromX(1))
             Assert.Equal(2.0!, b.IsotropicY(1))
             b.DrawLine(100, 0, 110, 10)
+            b.ChangeScale(0, 0, 0.5, 0.25)
+            Assert.Equal(New RectangleF(0, 0, 0.5, 0.25), b.ScaleBounds)
             b.EndDraw()
             Dim line As EmfRecord = h.Records().First(Function(r) r.Type = EMR_LINETO)
             Assert.Equal({400, 200}, {line.Int(0), line.Int(1)})
