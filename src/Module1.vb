@@ -6,29 +6,27 @@ Module Module1
     Private Declare Auto Function PlayEnhMetaFileRecord Lib "gdi32" (ByVal hdc As Integer, ByVal lpTable As Integer, ByVal lpEMFR As Integer, ByVal nObj As Integer) As Integer
     Public Delegate Function EnhMetaFileProc(ByVal hdc As Integer, ByVal lpTable As Integer, ByVal lpEMFR As Integer, ByVal nObj As Integer, ByVal lParam As Integer) As Integer
 
-    Private r As Integer
+    Private nLayoutCount As Integer
     Function MyMetaFileProc(ByVal hdc As Integer, ByVal lpTable As Integer, ByVal lpEMFR As Integer, ByVal nObj As Integer, ByVal lParam As Integer) As Integer
-        Dim nCRT As Integer
-        Dim rslt As Integer
+        Dim nRecordType As Integer
         Dim nSetLayout As Integer
-        Dim ScriptEnum As String
+        Dim RecordName As String
         ' The record type sits in the first four bytes of each record.
-        Call RtlMoveMemory(nCRT, lpEMFR, 4)
-        ScriptEnum = System.Enum.GetName(GetType(EmfPlusRecordType), nCRT)
-        Select Case ScriptEnum
+        Call RtlMoveMemory(nRecordType, lpEMFR, 4)
+        RecordName = System.Enum.GetName(GetType(EmfPlusRecordType), nRecordType)
+        Select Case RecordName
             Case Is = "EmfMin"
                 ' An EmfMin record resets the count, so each new drawing plays from its start.
-                r = 0
+                nLayoutCount = 0
             Case Is = "EmfSetLayout"
-                r = r + 1
+                nLayoutCount = nLayoutCount + 1
                 nSetLayout = 1
         End Select
         ' Records are skipped only while exactly one layout record has been seen. Returning 1
         ' keeps the enumeration going without drawing.
-        If r = 1 Or nSetLayout = 1 Then
+        If nLayoutCount = 1 Or nSetLayout = 1 Then
             Return 1
         End If
-        rslt = PlayEnhMetaFileRecord(hdc, lpTable, lpEMFR, nObj)
-        Return rslt
+        Return PlayEnhMetaFileRecord(hdc, lpTable, lpEMFR, nObj)
     End Function
 End Module
