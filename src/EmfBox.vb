@@ -2424,7 +2424,7 @@ NoEpsFile:
                 pky(1) = pky(0)
                 pkx(2) = X
                 pky(2) = Y - r * SizeY * 2 / System.Math.Sqrt(3)
-                DrawPolygon2(pkx, pky, 3)
+                DrawMarkerPolygon(pkx, pky, 3)
             Case MarkerConstants.Diamond
                 pkx(0) = X
                 pky(0) = Y - SizeY
@@ -2434,7 +2434,7 @@ NoEpsFile:
                 pky(2) = Y + SizeY
                 pkx(3) = X + SizeX
                 pky(3) = Y
-                DrawPolygon2(pkx, pky, 4)
+                DrawMarkerPolygon(pkx, pky, 4)
             Case MarkerConstants.Cross
                 DrawMoveTo(X - SizeX, Y)
                 DrawLineTo(X + SizeX, Y)
@@ -2741,7 +2741,7 @@ NoEpsFile:
 
         If pDataClear Then ClearData()
     End Sub
-    Private Sub DrawPolygon2(ByRef mkx() As Single, ByRef mky() As Single, ByVal mkn As Integer)
+    Private Sub DrawMarkerPolygon(ByRef mkx() As Single, ByRef mky() As Single, ByVal mkn As Integer)
         If mkn < 2 Then Exit Sub
         If hdcEmf = 0 Then Exit Sub
         Dim pt(mkn - 1, 1) As Integer
