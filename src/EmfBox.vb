@@ -1603,8 +1603,7 @@ NoEpsFile:
         System.ComponentModel.Browsable(False)> _
     Public ReadOnly Property ScaleBounds() As RectangleF
         Get
-            Dim r As New RectangleF(zx, zy, zw, zh)
-            Return r
+            Return New RectangleF(zx, zy, zw, zh)
         End Get
     End Property
 
@@ -1902,7 +1901,6 @@ NoEpsFile:
             ByVal Y1 As Single, ByVal X2 As Single, ByVal Y2 As Single, _
             Optional ByVal RopCode As RasterOpConstants = RasterOpConstants.SrcCopy, _
             Optional ByVal StretchBltMode As StretchBltConstants = 0)
-        Dim tgtPic As Bitmap
         Dim hBmp As Integer
         Dim hBmp2 As Integer
         Dim hDCSrc As Integer
@@ -1920,10 +1918,9 @@ NoEpsFile:
                 SetStretchBltMode(Me.hdcEmf, StretchBltMode)
             End If
 
-            tgtPic = picSrc
             ' GetHbitmap creates a new GDI bitmap owned by this method; it is deleted at the end.
             ' bi supplies only bmWidth and bmHeight as the source size.
-            hBmp = tgtPic.GetHbitmap
+            hBmp = picSrc.GetHbitmap
             Dim bi As tagBITMAP
             GetObjectA(hBmp, Len(bi), bi)
             hDCSrc = CreateCompatibleDC(0)
