@@ -2822,7 +2822,7 @@ NoEpsFile:
     Private Function CRGB(ByVal Color As Color) As Integer
         ' Builds a GDI COLORREF laid out as &H00BBGGRR, dropping alpha. (255, 128, 0) becomes
         ' &H0080FF.
-        Return &H10000 * CInt(Color.B) + &H100 * CInt(Color.G) + CInt(Color.R)
+        Return &H10000 * Color.B + &H100 * Color.G + Color.R
     End Function
 
     'Brushオブジェクトを更新する
@@ -3410,7 +3410,7 @@ NoEpsFile:
         Dim i As Integer
         Dim n As Integer
         Dim nDummyPt As Integer = 0
-        Dim nDummyType As Integer = 0
+        Dim nDummyType As Byte = 0
         ' A call with size 0 returns only the point count. An empty path returns 0 and writes
         ' nothing.
         n = GetPath(hdcPath, nDummyPt, nDummyType, 0)
@@ -3962,7 +3962,7 @@ NoEpsFile:
             ' When DrawBorder returns False (no handle yet, or an exception) the default
             ' non-client painting runs. Otherwise a result of 0 marks the message as handled.
             If DrawBorder() Then
-                m.Result = CType(0, IntPtr)
+                m.Result = IntPtr.Zero
             Else
                 MyBase.WndProc(m)
             End If
