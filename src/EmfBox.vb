@@ -969,7 +969,7 @@ NoEpsFile:
         Me.AppendDraw(Bounds.X, Bounds.Y, Bounds.Right, Bounds.Bottom, ScaleFactor)
     End Sub
 
-    '益字変換を行わないAppendDraw
+    'スケール変換を行わないAppendDraw
     '成功するとTrueを返す
     Public Function ResumeDraw() As Boolean
         ' ResumeDraw keeps the current scale. It returns False when there is no finished metafile
