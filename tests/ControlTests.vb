@@ -1,4 +1,4 @@
-' Jobs 22 to 25: borders, registration, version and the toolbox bitmap.
+' Borders, registration, version and the toolbox bitmap.
 Public Class ControlTests
     Private Shared Function Screen(ByVal h As Host) As Bitmap
         h.Form.Refresh()

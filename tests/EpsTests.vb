@@ -1,5 +1,5 @@
-' Job 11, and the EPS side of jobs 6 and 7: with EPSFileName set, the drawing is also written
-' as PostScript.
+' The EPS output, with its pens, brushes and paths: with EPSFileName set, the drawing is also
+' written as PostScript.
 Public Class EpsTests
     Private Shared Function Eps(ByVal h As Host, ByVal draw As Action(Of EmfBoxControl.EmfBox),
                                 Optional ByVal y1 As Single = 0, Optional ByVal y2 As Single = 10) As String()

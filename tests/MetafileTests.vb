@@ -1,4 +1,4 @@
-' Jobs 8 and 15 to 17: pictures in the drawing, loading a metafile, appending and resuming.
+' Pictures in the drawing, loading a metafile, appending and resuming.
 Public Class MetafileTests
     Const EMR_RECTANGLE As Integer = 43, EMR_ELLIPSE As Integer = 42, EMR_SAVEDC As Integer = 33
 

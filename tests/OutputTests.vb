@@ -1,4 +1,4 @@
-' Jobs 10, 12 to 14 and 20: the drawing saved, turned into pixels, copied and played elsewhere.
+' The drawing saved, turned into pixels, copied and played elsewhere.
 ' Each output shows the shareware reminder, which the host closes.
 Public Class OutputTests
     Private Shared Sub Draw(ByVal h As Host)

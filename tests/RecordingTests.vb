@@ -1,4 +1,5 @@
-' Jobs 1 to 4, 9, 18, 19 and 21: what is drawn between StartDraw and EndDraw reaches the metafile.
+' What is drawn between StartDraw and EndDraw reaches the metafile: shapes, data series,
+' markers, groups, clearing, scales and the recording DC.
 Public Class RecordingTests
     Const EMR_POLYGON As Integer = 3, EMR_POLYLINE As Integer = 4, EMR_MOVETOEX As Integer = 27
     Const EMR_ELLIPSE As Integer = 42, EMR_RECTANGLE As Integer = 43, EMR_LINETO As Integer = 54

@@ -1,4 +1,4 @@
-' Jobs 5 to 7: text, pen and brush, paths and clipping in the metafile.
+' Text, pen and brush, paths and clipping in the metafile.
 Public Class StyleTests
     Const EMR_CREATEPEN As Integer = 38, EMR_CREATEBRUSHINDIRECT As Integer = 39
     Const EMR_EXTCREATEFONTINDIRECTW As Integer = 82, EMR_EXTTEXTOUTW As Integer = 84
