@@ -560,10 +560,10 @@ Partial Public Class EmfBox
 
     '----------------------------------------------------------------------
     '定数L/F
+    ''' <summary>
+    ''' ANSI layout with single-byte character fields, as GetTextMetricsA fills it.
+    ''' </summary>
     Private Structure tagTEXTMETRIC
-        ''' <summary>
-        ''' ANSI layout with single-byte character fields, as GetTextMetricsA fills it.
-        ''' </summary>
         Dim tmHeight As Integer
         Dim tmAscent As Integer
         Dim tmDescent As Integer
@@ -587,10 +587,10 @@ Partial Public Class EmfBox
     End Structure
 
     '構造体定義
+    ''' <summary>
+    ''' Only bmWidth and bmHeight are read.
+    ''' </summary>
     Private Structure tagBITMAP
-        ''' <summary>
-        ''' Only bmWidth and bmHeight are read.
-        ''' </summary>
         Dim bmType As Integer
         Dim bmWidth As Integer
         Dim bmHeight As Integer
